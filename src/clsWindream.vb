@@ -160,7 +160,7 @@ Public Class clsWindream
     ''' <summary>
     ''' Daten Type der Vektor feldes
     ''' </summary>
-    Public Shared Function Convert_VectorType(ByVal vType, ByVal value As String)
+    Public Shared Function Convert_VectorType(ByVal vType As Object, ByVal value As String)
         ' Each code is WMObjectVariableValueTypeVector (4096) plus the base type, so 4098 = 4096 +
         ' 2 (Integer). Unknown codes return the string unchanged. No exception is caught here, so
         ' conversion errors go to the caller.
@@ -198,7 +198,7 @@ Public Class clsWindream
     ''' Convert_VectorType. Returns Nothing if nothing was collected, or if an error occurs; the
     ''' error is logged.
     ''' </summary>
-    Public Shared Function Return_VektorArray(ByVal oDocument As WINDREAMLib.WMObject, ByVal vktIndexName As String, ByVal arr_Indexwerte, ByVal vType) As Object
+    Public Shared Function Return_VektorArray(ByVal oDocument As WINDREAMLib.WMObject, ByVal vktIndexName As String, ByVal arr_Indexwerte As Object, ByVal vType As Object) As Object
         Try
             Dim sStart As Boolean = False
             Dim intID As Integer = 0
