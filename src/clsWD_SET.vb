@@ -472,7 +472,7 @@ Public Class clsWD_SET
                                 clsLogger.Add(" >> type of windreamIndex WMObjectVariableValueTypeTime")
                             End If
 
-                            aValue = aValue
+                            aValue = tmpwert
 
                         Case WMObjectVariableValueTypeVariant
 
@@ -583,7 +583,7 @@ Public Class clsWD_SET
 
                             If Not aValue.ToString Is Nothing Then
                                 If clsLogger.LOG_ERRORS_ONLY = False Then
-                                    clsLogger.Add(" >> Now: oDocument.SetVariableValue(" & strIndex & ", " & aValue & ")")
+                                    clsLogger.Add(" >> Now: oDocument.SetVariableValue(" & strIndex & ", " & aValue.ToString & ")")
                                 End If
                                 ' SetVariableValue in jedem Pfleger über entsprechenden Index
                                 ' During write - try to convert the value to the correct datatype for windream file-index
