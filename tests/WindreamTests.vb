@@ -9,6 +9,7 @@ Public Class WindreamTests
     Implements IDisposable
 
     Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "wd-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _culture As CultureInfo = Thread.CurrentThread.CurrentCulture
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(_folder, "Invoices"))
@@ -24,6 +25,7 @@ Public Class WindreamTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Thread.CurrentThread.CurrentCulture = _culture
         Directory.Delete(_folder, True)
     End Sub
 
@@ -63,54 +65,44 @@ Public Class WindreamTests
 
     <Fact>
     Public Sub IndexFileConvertsEachType()
-        Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
         Thread.CurrentThread.CurrentCulture = CultureInfo.GetCultureInfo("en-US")
-        Try
-            Dim doc As String = "W:\Invoices\a.pdf"
-            Dim cases = {
-                Tuple.Create("Text", "Hello", CObj("Hello")),
-                Tuple.Create("Count", "1 234", CObj(1234)),
-                Tuple.Create("Ratio", "2.5", CObj(2.5)),
-                Tuple.Create("Net", "1 000.25", CObj(1000.25)),
-                Tuple.Create("Paid", "True", CObj(True)),
-                Tuple.Create("Due", "2024-03-15", CObj(New Date(2024, 3, 15))),
-                Tuple.Create("Stamp", "45000.5", CObj(45000.5)),
-                Tuple.Create("Amount", "19.99", CObj(19.99D)),
-                Tuple.Create("Start", "10:30", CObj("10:30")),
-                Tuple.Create("Any", "x", CObj("x")),
-                Tuple.Create("Body", "full text", CObj("full text"))}
-            For Each c In cases
-                Assert.True(BeldaNo.clsWD_SET.IndexFile(doc, c.Item1, c.Item2, "Invoice"), c.Item1)
-                Assert.Equal(c.Item3, ServerValue(doc, c.Item1))
-            Next
-            Assert.Equal("Invoice", BeldaNo.clsWindream.MY_WDSESSION.GetWMObjectByPath(WMEntity.WMEntityDocument, "\Invoices\a.pdf").aObjectType.aName)
+        Dim doc As String = "W:\Invoices\a.pdf"
+        Dim cases = {
+            Tuple.Create("Text", "Hello", CObj("Hello")),
+            Tuple.Create("Count", "1 234", CObj(1234)),
+            Tuple.Create("Ratio", "2.5", CObj(2.5)),
+            Tuple.Create("Net", "1 000.25", CObj(1000.25)),
+            Tuple.Create("Paid", "True", CObj(True)),
+            Tuple.Create("Due", "2024-03-15", CObj(New Date(2024, 3, 15))),
+            Tuple.Create("Stamp", "45000.5", CObj(45000.5)),
+            Tuple.Create("Amount", "19.99", CObj(19.99D)),
+            Tuple.Create("Start", "10:30", CObj("10:30")),
+            Tuple.Create("Any", "x", CObj("x")),
+            Tuple.Create("Body", "full text", CObj("full text"))}
+        For Each c In cases
+            Assert.True(BeldaNo.clsWD_SET.IndexFile(doc, c.Item1, c.Item2, "Invoice"), c.Item1)
+            Assert.Equal(c.Item3, ServerValue(doc, c.Item1))
+        Next
+        Assert.Equal("Invoice", BeldaNo.clsWindream.MY_WDSESSION.GetWMObjectByPath(WMEntity.WMEntityDocument, "\Invoices\a.pdf").aObjectType.aName)
 
-            Assert.True(BeldaNo.clsWD_SET.IndexFile(doc, "Tags", "red", "Invoice"))
-            Assert.True(BeldaNo.clsWD_SET.IndexFile(doc, "Tags", "blue", "Invoice"))
-            Assert.True(BeldaNo.clsWD_SET.IndexFile(doc, "Tags", "red", "Invoice"))
-            Assert.Equal(New Object() {"red", "blue"}, ServerValue(doc, "Tags"))
-            Assert.True(BeldaNo.clsWD_SET.IndexFile(doc, "Numbers", "1 000", "Invoice"))
-            Assert.True(BeldaNo.clsWD_SET.IndexFile(doc, "Numbers", "7", "Invoice"))
-            Assert.Equal(New Object() {1000, 7}, ServerValue(doc, "Numbers"))
+        Assert.True(BeldaNo.clsWD_SET.IndexFile(doc, "Tags", "red", "Invoice"))
+        Assert.True(BeldaNo.clsWD_SET.IndexFile(doc, "Tags", "blue", "Invoice"))
+        Assert.True(BeldaNo.clsWD_SET.IndexFile(doc, "Tags", "red", "Invoice"))
+        Assert.Equal(New Object() {"red", "blue"}, ServerValue(doc, "Tags"))
+        Assert.True(BeldaNo.clsWD_SET.IndexFile(doc, "Numbers", "1 000", "Invoice"))
+        Assert.True(BeldaNo.clsWD_SET.IndexFile(doc, "Numbers", "7", "Invoice"))
+        Assert.Equal(New Object() {1000, 7}, ServerValue(doc, "Numbers"))
 
-            Assert.False(BeldaNo.clsWD_SET.IndexFile(doc, "Count", "many", "Invoice"))
-            Assert.Equal(1234, ServerValue(doc, "Count"))
-        Finally
-            Thread.CurrentThread.CurrentCulture = culture
-        End Try
+        Assert.False(BeldaNo.clsWD_SET.IndexFile(doc, "Count", "many", "Invoice"))
+        Assert.Equal(1234, ServerValue(doc, "Count"))
     End Sub
 
     <Fact>
     Public Sub VectorOfDecimalsExpectsGermanNumbers()
-        Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
         Thread.CurrentThread.CurrentCulture = CultureInfo.GetCultureInfo("de-DE")
-        Try
-            Assert.True(BeldaNo.clsWD_SET.IndexFile("W:\Invoices\a.pdf", "Rates", "1 234.5", "Invoice"))
-            Assert.True(BeldaNo.clsWD_SET.IndexFile("W:\Invoices\a.pdf", "Rates", "0.5", "Invoice"))
-            Assert.Equal(New Object() {1234.5, 0.5}, ServerValue("W:\Invoices\a.pdf", "Rates"))
-        Finally
-            Thread.CurrentThread.CurrentCulture = culture
-        End Try
+        Assert.True(BeldaNo.clsWD_SET.IndexFile("W:\Invoices\a.pdf", "Rates", "1 234.5", "Invoice"))
+        Assert.True(BeldaNo.clsWD_SET.IndexFile("W:\Invoices\a.pdf", "Rates", "0.5", "Invoice"))
+        Assert.Equal(New Object() {1234.5, 0.5}, ServerValue("W:\Invoices\a.pdf", "Rates"))
     End Sub
 
     <Fact>
