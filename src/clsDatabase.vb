@@ -40,11 +40,11 @@ Public Class clsDatabase
     End Function
 
     Public Shared Function Return_Datatable(Select_anweisung As String, Optional USE_PROXY As Boolean = False)
+        Dim mycon As New SqlConnection
         Try
             Dim ds As SqlDataAdapter
             Dim dt As DataTable
             Dim sqlcmd As SqlCommand
-            Dim mycon As New SqlConnection
 
             If USE_PROXY And _ProxyconnectionString <> String.Empty Then
                 mycon.ConnectionString = _ProxyconnectionString
@@ -65,13 +65,15 @@ Public Class clsDatabase
                 MsgBox("Unexpected Error in Return_Datatable: " & vbCrLf & ex.Message, MsgBoxStyle.Critical)
             End If
             Return Nothing
+        Finally
+            mycon.Close()
         End Try
     End Function
 
     Public Shared Function Execute_non_Query(ExecuteCMD As String, Optional USE_PROXY As Boolean = False)
+        Dim mycon As New SqlConnection
         Try
             Dim sqlcmd As SqlCommand
-            Dim mycon As New SqlConnection
 
             If USE_PROXY And _ProxyconnectionString <> String.Empty Then
                 mycon.ConnectionString = _ProxyconnectionString
@@ -93,6 +95,8 @@ Public Class clsDatabase
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Unexpected Error in Execute_non_Query:")
             End If
             Return False
+        Finally
+            mycon.Close()
         End Try
     End Function
 
@@ -110,7 +114,6 @@ Public Class clsDatabase
         Catch ex As Exception
             Call clsLogger.Add("Error in Execute_non_Query_Async: " & ex.Message, True)
             Call clsLogger.Add("SQL: " & ExecuteCMD, False)
-        Finally
             If sqlcmd IsNot Nothing Then
                 sqlcmd.Dispose()
             End If
@@ -118,16 +121,25 @@ Public Class clsDatabase
         End Try
     End Sub
 
+    ' The command and its connection stay open until the command has finished here.
     Private Shared Sub Execute_non_Query_Async_Callback(result As IAsyncResult)
         Dim cmd = CType(result.AsyncState, SqlCommand)
-        Dim rowsAffected = cmd.EndExecuteNonQuery(result)
-        Call clsLogger.Add(String.Format("Finished executing Async database operation: {0}", cmd.CommandText), False)
+        Try
+            Dim rowsAffected = cmd.EndExecuteNonQuery(result)
+            Call clsLogger.Add(String.Format("Finished executing Async database operation: {0}", cmd.CommandText), False)
+        Catch ex As Exception
+            Call clsLogger.Add("Error in Execute_non_Query_Async: " & ex.Message, True)
+            Call clsLogger.Add("SQL: " & cmd.CommandText, False)
+        Finally
+            cmd.Connection.Close()
+            cmd.Dispose()
+        End Try
     End Sub
 
     Public Shared Function Execute_Scalar(cmdscalar As String, Optional USE_PROXY As Boolean = False)
+        Dim mycon As New SqlConnection
         Try
             Dim sqlcmd As SqlCommand
-            Dim mycon As New SqlConnection
             Dim result As Object
 
             If USE_PROXY And _ProxyconnectionString <> String.Empty Then
@@ -150,6 +162,8 @@ Public Class clsDatabase
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Unexpected Error in Execute_non_Query:")
             End If
             Return Nothing
+        Finally
+            mycon.Close()
         End Try
     End Function
 

@@ -45,7 +45,7 @@ Public Class clsLogger
                 Return True
             Catch ex As Exception
 
-                Return True
+                Return False
 
             End Try
         Else

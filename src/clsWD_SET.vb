@@ -222,6 +222,7 @@ Public Class clsWD_SET
             Try
                 oDocument.Save()
             Catch ex As Exception
+                oDocument.unlock()
                 Return False
             End Try
 

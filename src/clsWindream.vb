@@ -177,9 +177,9 @@ Public Class clsWindream
             Case 4099 'Decimal
                 Dim WertDecimal As String = value
                 WertDecimal = WertDecimal.ToString.Replace(" ", "")
-                ' CDbl uses the current culture, so the dot becomes a comma for a comma-decimal
-                ' culture. For example, "1 234.5" becomes "1234,5".
-                Return CDbl(WertDecimal.Replace(".", ","))
+                ' A comma is read as the decimal separator like a dot, whatever the current
+                ' culture. For example, "1 234.5" and "1234,5" both become 1234.5.
+                Return Double.Parse(WertDecimal.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
             Case 4100 'Boolean
                 Return CBool(value)
             Case 4101 'DateTime
@@ -221,9 +221,9 @@ Public Class clsWindream
                     '--------------- Fill vector-arr with new items -------------------------------
                     For Each Itemvalue In arr_Indexwerte
                         If Not Itemvalue Is Nothing Then
-                            ' Contains compares the unconverted new value with entries that are
+                            ' Contains compares the converted new value with entries that are
                             ' already converted.
-                            If VektorArr Is Nothing OrElse Not VektorArr.Contains(Itemvalue) Then
+                            If VektorArr Is Nothing OrElse Not VektorArr.Contains(Convert_VectorType(vType, Itemvalue)) Then
                                 ReDim Preserve VektorArr(intID)
                                 VektorArr(intID) = Convert_VectorType(vType, Itemvalue)
                                 intID += 1
@@ -239,7 +239,7 @@ Public Class clsWindream
                 For Each Itemvalue In arr_Indexwerte
                     If Not Itemvalue Is Nothing Then
                         If Not VektorArr Is Nothing Then
-                            If Not VektorArr.Contains(Itemvalue) Then
+                            If Not VektorArr.Contains(Convert_VectorType(vType, Itemvalue)) Then
                                 ReDim Preserve VektorArr(intID)
                                 VektorArr(intID) = Convert_VectorType(vType, Itemvalue)
                                 intID += 1

@@ -145,5 +145,17 @@ Public Class DatabaseTests
         Next
         Assert.Equal(1L, count)
         Assert.True(BeldaNo.clsDatabase.Execute_non_Query("INSERT INTO async_rows VALUES (8)"))
+        Assert.True(LoggedSoon("Finished executing Async database operation: INSERT INTO async_rows VALUES (7)"))
+
+        BeldaNo.clsDatabase.Execute_non_Query_Async("INSERT INTO missing_async VALUES (1)")
+        Assert.True(LoggedSoon("SQL: INSERT INTO missing_async VALUES (1)"))
     End Sub
+
+    Private Shared Function LoggedSoon(text As String) As Boolean
+        For i As Integer = 1 To 50
+            If BeldaNo.clsLogger.LOGG_MSG.Contains(text) Then Return True
+            Thread.Sleep(100)
+        Next
+        Return False
+    End Function
 End Class

@@ -98,11 +98,22 @@ Public Class WindreamTests
     End Sub
 
     <Fact>
-    Public Sub VectorOfDecimalsExpectsGermanNumbers()
+    Public Sub VectorOfDecimalsReadsTheDotInEachCulture()
         Thread.CurrentThread.CurrentCulture = CultureInfo.GetCultureInfo("de-DE")
         Assert.True(BeldaNo.clsWD_SET.IndexFile("W:\Invoices\a.pdf", "Rates", "1 234.5", "Invoice"))
         Assert.True(BeldaNo.clsWD_SET.IndexFile("W:\Invoices\a.pdf", "Rates", "0.5", "Invoice"))
-        Assert.Equal(New Object() {1234.5, 0.5}, ServerValue("W:\Invoices\a.pdf", "Rates"))
+        Thread.CurrentThread.CurrentCulture = CultureInfo.GetCultureInfo("en-US")
+        Assert.True(BeldaNo.clsWD_SET.IndexFile("W:\Invoices\a.pdf", "Rates", "1.5", "Invoice"))
+        Assert.Equal(New Object() {1234.5, 0.5, 1.5}, ServerValue("W:\Invoices\a.pdf", "Rates"))
+    End Sub
+
+    <Fact>
+    Public Sub ReturnVektorArraySkipsAValueGivenAgainAsText()
+        Dim document As WMObject = BeldaNo.clsWindream.MY_WDSESSION.GetWMObjectByPath(WMEntity.WMEntityDocument, "\Invoices\a.pdf")
+        Assert.Equal(New Object() {5}, BeldaNo.clsWindream.Return_VektorArray(document, "Numbers", {"5", "5"}, 4098))
+
+        Assert.True(BeldaNo.clsWD_SET.IndexFile("W:\Invoices\a.pdf", "Numbers", "7", "Invoice"))
+        Assert.Equal(New Object() {7}, BeldaNo.clsWindream.Return_VektorArray(document, "Numbers", {"7"}, 4098))
     End Sub
 
     <Fact>
