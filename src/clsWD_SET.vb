@@ -246,7 +246,7 @@ Public Class clsWD_SET
             ' Both branches treat the value the same way. A null value returns False before the
             ' document is locked again.
             If clsWD_GET.GetTypeOfIndexAsIntByName(_Indexname) = WMObjectVariableValueTypeVector _
-                Or clsWD_GET.GetTypeOfIndexAsIntByName(_Indexname) = 4097 Then
+                Or clsWD_GET.GetTypeOfIndexAsIntByName(_Indexname) = WMObjectVariableValueTypeVector + WMObjectVariableValueTypeString Then
 
                 If clsLogger.LOG_ERRORS_ONLY = False Then
                     clsLogger.Add(" >> type vectorfield")
