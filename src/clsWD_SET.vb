@@ -240,8 +240,6 @@ Public Class clsWD_SET
                 clsLogger.Add(" >> File saved / Unlock done")
             End If
             ' 3. Bereitstellen und aufbereiten der zu setzenden Indizierungswerte
-            Dim kundenname As String = ""
-            Dim arrNames As New ArrayList
 
             ' Both branches treat the value the same way. A null value returns False before the
             ' document is locked again.
@@ -255,7 +253,6 @@ Public Class clsWD_SET
                 If _Value Is Nothing Then
                     Return False
                 Else
-                    arrNames.Add(_Value)
                     If clsLogger.LOG_ERRORS_ONLY = False Then
                         clsLogger.Add(" >> value for indexing: " & _Value)
                     End If
@@ -270,7 +267,6 @@ Public Class clsWD_SET
                 If _Value Is Nothing Then
                     Return False
                 Else
-                    arrNames.Add(_Value)
                     If clsLogger.LOG_ERRORS_ONLY = False Then
                         clsLogger.Add(" >> value for indexing: " & _Value)
                     End If
@@ -310,9 +306,6 @@ Public Class clsWD_SET
     ''' </summary>
     Private Shared Function RunIndexing(oDocument As WMObject, Indizes As String(), aValues As Object())
 
-        Dim lNumIndizes As Integer = 1
-
-
         Try
 
             ' Alle zu indizierenden Werte
@@ -342,9 +335,7 @@ Public Class clsWD_SET
                 End If
 
 
-                For Each Index As String In Indizes
-
-                    Dim strIndex As String = Index
+                For Each strIndex As String In Indizes
 
                     ' Indexwert auslesen
                     Dim aValue As Object
@@ -400,7 +391,6 @@ Public Class clsWD_SET
                                     clsLogger.Add(" >> Attention: Value '" & tmpwert & "' can not be converted to integer!")
                                 End If
                             End If
-                            tmpwert = tmpwert.ToString.Replace(" ", "")
                             ' CInt rounds fractional text to even, so "12.5" becomes 12 and "13.5"
                             ' becomes 14. This field then takes the m_KommaFeld branch at write
                             ' time, where CInt is applied again.
@@ -464,8 +454,7 @@ Public Class clsWD_SET
                             ' CurrencyWrapper makes the Decimal travel to the COM call as a
                             ' currency value. This log line is written whatever LOG_ERRORS_ONLY
                             ' says.
-                            Dim ConverterPreviewCurr As CurrencyWrapper = New CurrencyWrapper(CDec(tmpwert))
-                            aValue = ConverterPreviewCurr
+                            aValue = New CurrencyWrapper(CDec(tmpwert))
 
                         Case WMObjectVariableValueTypeTime
 
@@ -647,12 +636,11 @@ Public Class clsWD_SET
 
                         Dim aValueBereit(0 To 0) As Object
                         Dim aWDWerte As Object()
-                        Dim numbert As Integer = aValues.Length
 
                         ' A vector index is written only when exactly one value was passed. With
                         ' more values this index is skipped, without a log entry or a False
                         ' result.
-                        If numbert = 1 Then
+                        If aValues.Length = 1 Then
                             If clsLogger.LOG_ERRORS_ONLY = False Then clsLogger.Add(" >> Vectorfield will be filled with ONE VALUE")
 
                             aValueBereit(0) = clsWindream.Convert_VectorType(vType, tmpwert)
