@@ -322,9 +322,10 @@ Public Class clsWD_SET
                     Return False
                 End If
 
-                ' check counts the loop passes so that Indizes(check) and aValues(check) stay
-                ' paired. aValues must be at least as long as Indizes, or aValues(check) throws.
-                Dim check As Integer = 0
+                ' position counts the loop passes so that Indizes(position) and aValues(position)
+                ' stay paired. aValues must be at least as long as Indizes, or aValues(position)
+                ' throws.
+                Dim position As Integer = 0
 
                 ' Because And does not short-circuit, aValues(0) is read even when the length is
                 ' not 1. An empty value is only logged and is still written below.
@@ -347,7 +348,7 @@ Public Class clsWD_SET
                     End If
 
 
-                    Dim oWMIndex = clsWindream.MY_WDSESSION.GetWMObjectByName(WMEntity.WMEntityAttribute, Indizes(check))
+                    Dim oWMIndex = clsWindream.MY_WDSESSION.GetWMObjectByName(WMEntity.WMEntityAttribute, Indizes(position))
 
 
                     ' dwAttrType holds the base type in the low bits, with the vector flag added
@@ -356,13 +357,13 @@ Public Class clsWD_SET
                     Dim vType = oWMIndex.getVariableValue("dwAttrType")
 
                     ' Flags auf False vorbelegen
-                    Dim m_KommaFeld As Boolean = False
+                    Dim m_IntegerFeld As Boolean = False
                     Dim m_DatumsFeld As Boolean = False
                     Dim m_Festkommafeld As Boolean = False
                     Dim m_BooleanWert As Boolean = False
 
 
-                    Dim tmpwert = aValues(check)
+                    Dim tmpwert = aValues(position)
                     Dim VektorIndex As Boolean = False
 
 
@@ -392,10 +393,10 @@ Public Class clsWD_SET
                                 End If
                             End If
                             ' CInt rounds fractional text to even, so "12.5" becomes 12 and "13.5"
-                            ' becomes 14. This field then takes the m_KommaFeld branch at write
+                            ' becomes 14. This field then takes the m_IntegerFeld branch at write
                             ' time, where CInt is applied again.
                             aValue = CInt(tmpwert)
-                            m_KommaFeld = True
+                            m_IntegerFeld = True
 
                         Case WMObjectVariableValueTypeFloat
 
@@ -577,7 +578,7 @@ Public Class clsWD_SET
                                 End If
                                 ' SetVariableValue in jedem Pfleger über entsprechenden Index
                                 ' During write - try to convert the value to the correct datatype for windream file-index
-                                If m_KommaFeld Then
+                                If m_IntegerFeld Then
 
                                     ' Spaces are stripped again before the second CInt, for the
                                     ' same reason as in the Select Case.
@@ -669,7 +670,7 @@ Public Class clsWD_SET
 
                     End If
 
-                    check = check + 1
+                    position = position + 1
                 Next
 
 
