@@ -125,7 +125,7 @@ Public Class clsDatabase
     Private Shared Sub Execute_non_Query_Async_Callback(result As IAsyncResult)
         Dim cmd = CType(result.AsyncState, SqlCommand)
         Try
-            Dim rowsAffected = cmd.EndExecuteNonQuery(result)
+            cmd.EndExecuteNonQuery(result)
             Call clsLogger.Add(String.Format("Finished executing Async database operation: {0}", cmd.CommandText), False)
         Catch ex As Exception
             Call clsLogger.Add("Error in Execute_non_Query_Async: " & ex.Message, True)

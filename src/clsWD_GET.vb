@@ -28,15 +28,9 @@ Public Class clsWD_GET
     End Function
     Public Shared Function GetTypeOfIndexAsIntByName(indexname As String) As Integer
         Try
-            Dim varAttrTypeOriginal As Object
-            Dim intReturn As Integer
-
             Dim oWMObject As Object = clsWindream.MY_WDSESSION.GetWMObjectByName(WMEntity.WMEntityAttribute, indexname)
 
-            varAttrTypeOriginal = oWMObject.getVariableValue("dwAttrType")
-            intReturn = varAttrTypeOriginal
-
-            Return intReturn
+            Return oWMObject.getVariableValue("dwAttrType")
         Catch ex As Exception
 
             Return 0

@@ -90,12 +90,11 @@ Public Class clsWindream
                 Return False
             End If
             ' ------------------- Session --------------------------
-            Dim connection As Object = MY_WD_UserId
 
             ' MY_WDSESSION is set only for a logged-in identity. Otherwise it keeps its previous
             ' value.
             If MY_WD_UserId.aLoggedin = True Then
-                MY_WDSESSION = connection
+                MY_WDSESSION = MY_WD_UserId
                 Return True
             Else
                 Return False
@@ -172,14 +171,13 @@ Public Class clsWindream
             Case 4098 'Int
                 ' Spaces are removed so that "1 000" converts to 1000. Non-numeric text makes CInt
                 ' throw.
-                value = value.ToString.Replace(" ", "")
+                value = value.Replace(" ", "")
                 Return CInt(value)
             Case 4099 'Decimal
-                Dim WertDecimal As String = value
-                WertDecimal = WertDecimal.ToString.Replace(" ", "")
+                value = value.Replace(" ", "")
                 ' A comma is read as the decimal separator like a dot, whatever the current
                 ' culture. For example, "1 234.5" and "1234,5" both become 1234.5.
-                Return Double.Parse(WertDecimal.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
+                Return Double.Parse(value.Replace(",", "."), Globalization.CultureInfo.InvariantCulture)
             Case 4100 'Boolean
                 Return CBool(value)
             Case 4101 'DateTime
@@ -200,7 +198,6 @@ Public Class clsWindream
     ''' </summary>
     Public Shared Function Return_VektorArray(ByVal oDocument As WINDREAMLib.WMObject, ByVal vktIndexName As String, ByVal arr_Indexwerte As Object, ByVal vType As Object) As Object
         Try
-            Dim sStart As Boolean = False
             Dim intID As Integer = 0
             Dim VektorArr() As Object
             Dim oValue As Object = oDocument.GetVariableValue(vktIndexName)
