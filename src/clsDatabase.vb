@@ -42,7 +42,7 @@ Public Class clsDatabase
     Public Shared Function Return_Datatable(Select_anweisung As String, Optional USE_PROXY As Boolean = False)
         Dim mycon As New SqlConnection
         Try
-            Dim ds As SqlDataAdapter
+            Dim da As SqlDataAdapter
             Dim dt As DataTable
             Dim sqlcmd As SqlCommand
 
@@ -54,9 +54,9 @@ Public Class clsDatabase
             mycon.Open()
             sqlcmd = mycon.CreateCommand
             sqlcmd.CommandText = Select_anweisung
-            ds = New SqlDataAdapter(sqlcmd)
+            da = New SqlDataAdapter(sqlcmd)
             dt = New DataTable
-            ds.Fill(dt)
+            da.Fill(dt)
             mycon.Close()
             Return dt
         Catch ex As Exception
