@@ -100,8 +100,7 @@ Public Class clsWindream
                 Return False
             End If
         Catch ex As Exception
-            Dim err As String = "Unexpected Error in GetWMSessionAsUser: " & ex.Message
-            clsLogger.Add(err, True)
+            clsLogger.Add("Unexpected Error in GetWMSessionAsUser: " & ex.Message, True)
             Return False
         End Try
     End Function
@@ -131,8 +130,7 @@ Public Class clsWindream
             End Try
             Try
                 windreamConnect.LoginSession(aSession)
-                Dim oLogin = aSession.aLoggedin
-                If CBool(oLogin) = True Then
+                If CBool(aSession.aLoggedin) = True Then
                     MY_WDSESSION = aSession
                     Return True
                 Else
